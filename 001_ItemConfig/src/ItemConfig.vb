@@ -80,10 +80,10 @@ Public Class ItemConfig
 
     Public Property DecNumber() As Integer
         Get
-
+            DecNumber = CInt(numDec.Value)
         End Get
         Set(ByVal value As Integer)
-
+            numDec.Value = value
         End Set
     End Property
 
