@@ -844,6 +844,30 @@ INTERFACE_ERR:
     '状態要求（00h　通常運用時のモード確認）
     Public Function GetMode(ByRef mode As ModeType, ByRef modeFlag As ModeFlag, Optional ByVal unitAddress As Integer = DEFAULT_UNITADDRESS) As Integer
 
+        Try
+            Dim szReq(0) As Byte
+
+            szReq(0) = SubCmdCtl.status
+
+            If Not SendPacket(MainCmd.GetControl, CType(unitAddress, Byte), 1, szReq) Then
+                Return AsiStatus.STS_ERR
+            End If
+
+            If RecvPacket() < 0 Then
+                Return AsiStatus.STS_ERR
+            End If
+
+            ' The reply carries mode and flag where SetMode sends them: data bytes 1 and 3.
+            mode = m_RecvBuff(Response_Index.DATA + 1)
+            modeFlag = m_RecvBuff(Response_Index.DATA + 3)
+
+            Return 0
+
+        Catch exp As Exception
+
+        End Try
+
+        Return AsiStatus.STS_ERR
     End Function
 
     '通信モード設定（通常のモード設定）
@@ -996,8 +1020,8 @@ INTERFACE_ERR:
 
             'LENGTH:Without ETX
             Dim IOCTRLREQ(1) As Byte
-            ' The request is just mode and value, two bytes. value is passed ByRef, but the reply
-            ' is not copied back into it.
+            ' The request is just mode and value, two bytes. The value the reply carries is
+            ' copied back into value.
             IOCTRLREQ(0) = CType(mode, Byte)
             IOCTRLREQ(1) = value
             szReq = IOCTRLREQ
@@ -1011,6 +1035,8 @@ INTERFACE_ERR:
             If RecvPacket(DEFAULT_TIMEOUT) < 0 Then
                 Return AsiStatus.STS_ERR
             End If
+
+            value = m_RecvBuff(Response_Index.DATA + 1)
 
             Return 0
 
@@ -1028,6 +1054,45 @@ INTERFACE_ERR:
 
         If Not ModeCheck(RWFunctionMode.COMMAND) Then Return AsiStatus.STS_ILLIGAL_OPERATION
 
+        Dim szReq(10) As Byte
+        Dim nPos As Integer = 0
+
+        Try
+            szReq(nPos) = SubCmd15693.ReadSingleBlock
+            nPos = nPos + 1
+
+            szReq(nPos) = blockNum
+            nPos = nPos + 1
+
+            szReq(nPos) = CType(optionFlag, Byte)
+            nPos = nPos + 1
+
+            ' With UID_DIRECT, the uid follows as 8 bytes, least significant first, the order
+            ' GetUid reads it in; a negative Long keeps its bits.
+            If (optionFlag And OptionFlag.UID_DIRECT) = OptionFlag.UID_DIRECT Then
+                System.Buffer.BlockCopy(BitConverter.GetBytes(uid), 0, szReq, nPos, 8)
+                nPos = nPos + 8
+            End If
+
+            If Not SendPacket(MainCmd.ISO15693, CType(unitAddress, Byte), nPos, szReq) Then
+                Return AsiStatus.STS_ERR
+            End If
+
+            If RecvPacket(DEFAULT_TIMEOUT) < 0 Then
+                Return AsiStatus.STS_ERR
+            End If
+
+            ' As in ReadMultiBlock, the block's data follows the leading data byte at index 4.
+            ReDim readBuffer(m_RecvBuff(Response_Index.SIZE) - 2)
+            System.Buffer.BlockCopy(m_RecvBuff, 5, readBuffer, 0, readBuffer.Length)
+
+            Return 0
+
+        Catch ex As Exception
+
+        End Try
+
+        Return AsiStatus.STS_ERR
 
     End Function
 
@@ -1146,12 +1211,11 @@ Exit_ERROR:
 
             ' LEN counts one leading data byte that is not copied, so the copy starts at index 5.
             ' Example: LEN 9 copies 8 bytes from indexes 5 to 12. A LEN of 0 gives a count of -1,
-            ' which makes BlockCopy throw and ends in STS_ERR.
+            ' which makes ReDim throw and ends in STS_ERR.
             blockTotal = m_RecvBuff(Response_Index.SIZE) - 1
             blockPos = 5
-            ' ReDim with upper bound blockTotal makes blockTotal+1 elements, so readBuffer is LEN
-            ' long and its last element stays 0.
-            ReDim readBuffer(blockTotal)
+            ' readBuffer holds exactly the blockTotal bytes read.
+            ReDim readBuffer(blockTotal - 1)
             System.Buffer.BlockCopy(m_RecvBuff, blockPos, readBuffer, 0, blockTotal)
 
             Return 0
