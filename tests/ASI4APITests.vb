@@ -36,12 +36,12 @@ Public Class ASI4APIStandInTests
     Public Sub ThePacketMonitorSeesEachFrameSentAndReceived()
         Dim frames As New List(Of String)
         reader.OnIOPacket = Sub(type, packet, size, status, time)
-                                frames.Add(type.ToString() & " " & ASI4API.GetCommandName(packet(2), packet(4)) & " " & ASI4API.ByteToHex(packet(size - 3)))
+                                Dim name = If(type = ASI4API.PacketType.TX_PACKET, ASI4API.GetCommandName(packet(2), packet(4)), ASI4API.ByteToHex(packet(2)))
+                                frames.Add(type.ToString() & " " & name & " " & size)
                             End Sub
         Dim version As String = "", versionDate As String = ""
         Assert.Equal(0, reader.GetVersion(version, versionDate))
-        ' A reply carries the status where a request carries the command.
-        Assert.Equal({"TX_PACKET 4F(90):ROMバージョン取得 03", "RX_PACKET 30:不明なコマンド 03"}, frames)
+        Assert.Equal({"TX_PACKET 4F(90):ROMバージョン取得 9", "RX_PACKET 30 17"}, frames)
     End Sub
 
     <Fact>
