@@ -586,14 +586,14 @@ Public Class ASI4API
 
 
             '送信
-            ComPort_Write(m_SendBuff, 0, nIndex)
+            If ComPort_Write(m_SendBuff, 0, nIndex) <> nIndex Then GoTo INTERFACE_ERR
 
             'パケットイベント通知
             CallOnIOPacket(PacketType.TX_PACKET, m_SendBuff, nIndex, AsiStatus.STS_OK)
 
-            ' True means the frame was built and passed to ComPort_Write; that call's return value
-            ' is not checked. The TX_PACKET event passes m_SendBuff itself, so a handler that
-            ' keeps the bytes must copy them before the next send.
+            ' True means the frame was built and ComPort_Write sent all of it; a write that times
+            ' out or fails returns False. The TX_PACKET event passes m_SendBuff itself, so a
+            ' handler that keeps the bytes must copy them before the next send.
             Return True
 
         Catch exp As Exception
@@ -1452,7 +1452,7 @@ Exit_ERROR:
 '提供する静的関数＆クラス
 
     'アンテナチャンネル選択（ハードウェアプロダクション依存)
-    Public Sub SelectAntenna(ByVal ch As AntennaCh)
+    Public Function SelectAntenna(ByVal ch As AntennaCh) As Integer
         ' Starting from &HC, clearing the low three bits leaves &H8, and the channel code is ORed
         ' in. For example, Ch2 sends 8 Or 6 = &HE. Channels other than 1 to 4 send &H8.
         Dim inout As Byte = &HC
@@ -1460,7 +1460,7 @@ Exit_ERROR:
         '//手順.I/O制御により読込
         inout = inout And Not 7
 
-        ' IOControl's result is dropped, so a failed switch is not reported to the caller.
+        ' IOControl's result is returned, so a failed switch is reported to the caller.
         Select Case ch
             Case AntennaCh.Ch1
                 inout = inout Or 4
@@ -1472,11 +1472,11 @@ Exit_ERROR:
                 inout = inout Or 7
         End Select
 
-        Me.IOControl(IOMode.SetIOValue, inout)
-    End Sub
+        Return Me.IOControl(IOMode.SetIOValue, inout)
+    End Function
 
     '16アンテナ制御（ハードウェアプロダクション依存)
-    Public Sub SelectAntenna2(ByVal ch As AntennaCh)
+    Public Function SelectAntenna2(ByVal ch As AntennaCh) As Integer
 
         '//手順.I/O制御により読込
         Dim inout As Byte = &H4
@@ -1518,13 +1518,13 @@ Exit_ERROR:
                 inout = inout Or 27
         End Select
 
-        Me.IOControl(IOMode.SetIOValue, inout)
+        Return Me.IOControl(IOMode.SetIOValue, inout)
 
 
-    End Sub
+    End Function
 
     '２０アンテナ制御が可能なプロダクションにおいて使用することができる
-    Public Sub SelectAntenna20(ByVal ch As AntennaCh)
+    Public Function SelectAntenna20(ByVal ch As AntennaCh) As Integer
 
         Dim inout As Byte
 
@@ -1532,8 +1532,8 @@ Exit_ERROR:
 
         ' The channel number goes out as-is with SetInOut mode, and &H80 is passed as the unit
         ' address, not the default 0.
-        Me.IOControl(IOMode.SetInOut, inout, &H80)
-    End Sub
+        Return Me.IOControl(IOMode.SetInOut, inout, &H80)
+    End Function
 
     'GetStatusMessage
     Public Shared Function GetStatusMessage(ByVal statusCode As Integer) As String
