@@ -56,7 +56,7 @@ Module Program
     Sub PrintPacket(ByVal type As ASI4API.PacketType, ByVal packet As Byte(), ByVal size As Integer, ByVal status As Integer, ByVal time As DateTime)
         Dim frame = String.Join(" ", packet.Take(size).Select(Function(b) ASI4API.ByteToHex(b)))
         If type = ASI4API.PacketType.TX_PACKET Then
-            Console.WriteLine("TX " & ASI4API.GetCommandName(packet(2), packet(4)) & ": " & frame)
+            Console.WriteLine("TX " & ASI4API.GetCommandName(packet(ASI4API.Response_Index.CMD), packet(ASI4API.Response_Index.DATA)) & ": " & frame)
         Else
             Console.WriteLine("RX " & frame)
         End If

@@ -296,10 +296,7 @@ Public Class ASI4API
     Private m_SendBuff(SEND_BUFFER_SIZE - 1) As Byte
 
     'UIDsII-CSAM対応専用バッファ
-    Dim m_UIDs(255) As Long
-    ''' <summary>
-    ''' m_UIDs holds 256 entries, indexes 0 to 255, which matches MAX_UID.
-    ''' </summary>
+    Dim m_UIDs(MAX_UID - 1) As Long
     Private m_RecvLength As Integer = 0
 
     Public Sub New()
@@ -435,7 +432,7 @@ Public Class ASI4API
     End Function
 
     'これからはなるべくComPort_Readを介して読み込みを行う
-    Public Function ComPort_Read(ByVal szBuff As Byte(), ByVal nOfs As Integer, ByVal nSize As Integer, Optional ByVal dwTimeout As Integer = 1000) As Integer
+    Public Function ComPort_Read(ByVal szBuff As Byte(), ByVal nOfs As Integer, ByVal nSize As Integer, Optional ByVal dwTimeout As Integer = DEFAULT_TIMEOUT) As Integer
 
         ' This repeats Read until nSize bytes are in szBuff from nOfs on, because SerialPort.Read
         ' can return fewer bytes than asked for. The timeout applies to each Read call, so the
@@ -632,7 +629,7 @@ INTERFACE_ERR:
             '//手順１・受信バッファーをクリアー
             m_ComPort.ReadTimeout = dwTimeOut
             'バッファーをクリア
-            System.Buffer.SetByte(m_RecvBuff, 1024 - 1, 0)
+            System.Buffer.SetByte(m_RecvBuff, RECIEVE_BUFFER_SIZE - 1, 0)
             ' This is reset before anything is read so that GetRecvData returns 0 after any failed
             ' receive. It is set again only once the sum and NAK checks pass.
             m_RecvLength = 0
@@ -647,7 +644,7 @@ INTERFACE_ERR:
             Do
                 'Timeout値の和を取る 2010/9/28
                 m_RecvBuff(0) = 0
-                Reval = ComPort_Read(m_RecvBuff, 0, 1, 1000)
+                Reval = ComPort_Read(m_RecvBuff, 0, 1, DEFAULT_TIMEOUT)
 
                 If (Reval = 1) Then '//1バイト読み出し完了ならば
                     If m_RecvBuff(0) = STX Then Exit Do ' //終端なら抜ける //2009/2/2 OK
@@ -674,7 +671,7 @@ INTERFACE_ERR:
 
             '//CMD/STATUS/LENを受信する
             dwRcvLen = 1
-            Reval = ComPort_Read(m_RecvBuff, dwRcvLen, 3, 1000)
+            Reval = ComPort_Read(m_RecvBuff, dwRcvLen, 3, DEFAULT_TIMEOUT)
             If Reval <> 3 Then
                 If Reval = AsiStatus.STS_ERR_EXCEPTION Then
                     RecvPacket = Reval
@@ -694,12 +691,12 @@ INTERFACE_ERR:
                 dwLength = nOptLength
             Else
                 'データステージがある場合
-                dwLength = m_RecvBuff(3)
+                dwLength = m_RecvBuff(Response_Index.SIZE)
             End If 'Flag
 
             If dwLength > 0 Then
                 '//Dataを受信する
-                Reval = ComPort_Read(m_RecvBuff, dwRcvLen, dwLength, 1000)
+                Reval = ComPort_Read(m_RecvBuff, dwRcvLen, dwLength, DEFAULT_TIMEOUT)
                 If Reval <> dwLength Then
                     If Reval = AsiStatus.STS_ERR_EXCEPTION Then
                         RecvPacket = Reval
@@ -716,7 +713,7 @@ INTERFACE_ERR:
             End If
 
             '//ETX,SUM,CRを受信する
-            Reval = ComPort_Read(m_RecvBuff, dwRcvLen, 3, 1000)
+            Reval = ComPort_Read(m_RecvBuff, dwRcvLen, 3, DEFAULT_TIMEOUT)
 
             If Reval <> 3 Then
                 If Reval = AsiStatus.STS_ERR_EXCEPTION Then
@@ -752,7 +749,7 @@ INTERFACE_ERR:
             CallOnIOPacket(PacketType.RX_PACKET, m_RecvBuff, dwRcvLen, AsiStatus.STS_OK)
 
             '//ステータスをチェックする
-            If m_RecvBuff(2) = NAK Then
+            If m_RecvBuff(Response_Index.CMD) = NAK Then
                 ' The RX_PACKET event has already fired at this point, so NAK replies that pass
                 ' the sum check still reach the handler.
                 RecvPacket = AsiStatus.STS_RCV_NAK
@@ -811,7 +808,7 @@ INTERFACE_ERR:
             Count = 0
 
             ' Sub command 90 (Version) under GetControl (4F).
-            szReq(0) = &H90
+            szReq(0) = SubCmdCtl.Version
             szReq(1) = &H1
 
             If Not SendPacket(MainCmd.GetControl, CType(unitAddress, Byte), 2, szReq) Then
@@ -923,7 +920,7 @@ INTERFACE_ERR:
         Try
             ' Request 01 00: sub command Inventory, then the stock byte, where 00 forces a fresh
             ' inventory.
-            szReq(Count) = &H1
+            szReq(Count) = SubCmd15693.Inventory
             Count = Count + 1
 
             'Real NumOfTagStocks / 00 = Force,else normal
@@ -944,7 +941,7 @@ INTERFACE_ERR:
 
             ' A reply whose status byte is not ACK ends in STS_ERR even though RecvPacket accepted
             ' it.
-            If m_RecvBuff(2) = ACK Then
+            If m_RecvBuff(Response_Index.CMD) = ACK Then
                 uid = CULng(0)
                 ' Byte 6 is the least significant UID byte and byte 13 the most. For example, 01
                 ' 02 03 04 05 06 07 08 gives &H0807060504030201.
@@ -1084,7 +1081,7 @@ INTERFACE_ERR:
 
             ' As in ReadMultiBlock, the block's data follows the leading data byte at index 4.
             ReDim readBuffer(m_RecvBuff(Response_Index.SIZE) - 2)
-            System.Buffer.BlockCopy(m_RecvBuff, 5, readBuffer, 0, readBuffer.Length)
+            System.Buffer.BlockCopy(m_RecvBuff, Response_Index.DATA + 1, readBuffer, 0, readBuffer.Length)
 
             Return 0
 
@@ -1213,7 +1210,7 @@ Exit_ERROR:
             ' Example: LEN 9 copies 8 bytes from indexes 5 to 12. A LEN of 0 gives a count of -1,
             ' which makes ReDim throw and ends in STS_ERR.
             blockTotal = m_RecvBuff(Response_Index.SIZE) - 1
-            blockPos = 5
+            blockPos = Response_Index.DATA + 1
             ' readBuffer holds exactly the blockTotal bytes read.
             ReDim readBuffer(blockTotal - 1)
             System.Buffer.BlockCopy(m_RecvBuff, blockPos, readBuffer, 0, blockTotal)
@@ -1247,7 +1244,7 @@ Exit_ERROR:
 
             ' Data starts at index 4, right after LEN. With a fixed length passed to RecvPacket,
             ' m_RecvLength is that length, not the LEN byte.
-            System.Buffer.BlockCopy(m_RecvBuff, 4, RecvData, 0, m_RecvLength)
+            System.Buffer.BlockCopy(m_RecvBuff, Response_Index.DATA, RecvData, 0, m_RecvLength)
             Return m_RecvLength
 
         Catch exp As Exception
