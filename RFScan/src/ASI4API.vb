@@ -878,13 +878,13 @@ INTERFACE_ERR:
         Count = 0
         szReq(Count) = &H0
         Count = Count + 1
-        szReq(Count) = CType(mode, Byte)
+        szReq(Count) = mode
 
         Count = Count + 1
         szReq(Count) = &H0
 
         Count = Count + 1
-        szReq(Count) = CType(modeFlag, Byte)
+        szReq(Count) = modeFlag
 
         Count = Count + 1
         szReq(Count) = &H0
@@ -894,7 +894,7 @@ INTERFACE_ERR:
         szReq(Count) = &H0
         Count = Count + 1
 
-        If Not SendPacket(CType(MainCmd.SetControl, Byte), CType(unitAddress, Byte), Count, szReq) Then
+        If Not SendPacket(MainCmd.SetControl, CType(unitAddress, Byte), Count, szReq) Then
             Return AsiStatus.STS_ERR
         End If
 
@@ -942,7 +942,7 @@ INTERFACE_ERR:
             ' A reply whose status byte is not ACK ends in STS_ERR even though RecvPacket accepted
             ' it.
             If m_RecvBuff(Response_Index.CMD) = ACK Then
-                uid = CULng(0)
+                uid = 0
                 ' Byte 6 is the least significant UID byte and byte 13 the most. For example, 01
                 ' 02 03 04 05 06 07 08 gives &H0807060504030201.
                 uid = uid Or m_RecvBuff(6)
@@ -1019,13 +1019,13 @@ INTERFACE_ERR:
             Dim IOCTRLREQ(1) As Byte
             ' The request is just mode and value, two bytes. The value the reply carries is
             ' copied back into value.
-            IOCTRLREQ(0) = CType(mode, Byte)
+            IOCTRLREQ(0) = mode
             IOCTRLREQ(1) = value
             szReq = IOCTRLREQ
 
             If Not ModeCheck(RWFunctionMode.COMMAND) Then Return AsiStatus.STS_ILLIGAL_OPERATION
 
-            If Not SendPacket(CType(MainCmd.IOControl, Byte), CType(unitAddress, Byte), szReq.Length, szReq) Then
+            If Not SendPacket(MainCmd.IOControl, CType(unitAddress, Byte), szReq.Length, szReq) Then
                 Return AsiStatus.STS_ERR
             End If
 
@@ -1142,7 +1142,7 @@ INTERFACE_ERR:
 
             szReq = szReq2
 
-            If Not SendPacket(CType(MainCmd.ISO15693, Byte), CType(unitAddress, Byte), Count, szReq) Then
+            If Not SendPacket(MainCmd.ISO15693, CType(unitAddress, Byte), Count, szReq) Then
                 GoTo Exit_ERROR
             End If
 
@@ -1286,7 +1286,7 @@ Exit_ERROR:
                 System.Buffer.BlockCopy(uArray, 0, szReq, Count, 8)
                 Count = Count + 8
             End If
-            If Not SendPacket(CType(MainCmd.ISO15693, Byte), CType(unitAddress, Byte), Count, szReq) Then
+            If Not SendPacket(MainCmd.ISO15693, CType(unitAddress, Byte), Count, szReq) Then
                 GoTo Exit_ERROR
             End If
 
@@ -1337,7 +1337,7 @@ Exit_ERROR:
                 Count = Count + 8
             End If
 
-            If Not SendPacket(CType(MainCmd.ISO15693, Byte), CType(unitAddress, Byte), Count, szReq) Then
+            If Not SendPacket(MainCmd.ISO15693, CType(unitAddress, Byte), Count, szReq) Then
                 GoTo Exit_ERROR
             End If
 
@@ -1373,7 +1373,7 @@ Exit_ERROR:
             ' A single byte, F0, is sent; the second element of szReq is never transmitted.
             szReq(0) = SubCmd15693.Inventory2
 
-            If Not SendPacket(CType(MainCmd.ISO15693, Byte), CType(unitAddress, Byte), 1, szReq) Then
+            If Not SendPacket(MainCmd.ISO15693, CType(unitAddress, Byte), 1, szReq) Then
                 Return AsiStatus.STS_ERR
             End If
 
@@ -1409,7 +1409,7 @@ Exit_ERROR:
             szReq(1) = startPos
             szReq(2) = count
 
-            If Not SendPacket(CType(MainCmd.GetControl, Byte), CType(unitAddress, Byte), 3, szReq) Then
+            If Not SendPacket(MainCmd.GetControl, CType(unitAddress, Byte), 3, szReq) Then
                 GoTo Exit_ERROR
             End If
 
@@ -1525,7 +1525,7 @@ Exit_ERROR:
 
         Dim inout As Byte
 
-        inout = CType(ch, Byte)
+        inout = ch
 
         ' The channel number goes out as-is with SetInOut mode, and &H80 is passed as the unit
         ' address, not the default 0.
