@@ -799,13 +799,9 @@ INTERFACE_ERR:
     Public Function GetVersion(ByRef version As String, ByRef versionDate As String, Optional ByVal unitAddress As Integer = DEFAULT_UNITADDRESS) As Integer
 
         Try
-            Dim Count As Integer
             Dim szReq(1) As Byte
             Dim m_Ver(2) As Byte
             Dim m_VerDate(5) As Byte
-
-
-            Count = 0
 
             ' Sub command 90 (Version) under GetControl (4F).
             szReq(0) = SubCmdCtl.Version
@@ -914,9 +910,6 @@ INTERFACE_ERR:
 
         Count = 0
 
-        '型とオフセットを指定します。
-        Dim uArray As Byte()
-
         Try
             ' Request 01 00: sub command Inventory, then the stock byte, where 00 forces a fresh
             ' inventory.
@@ -958,8 +951,6 @@ INTERFACE_ERR:
             End If
 
         Catch exp As Exception
-        Finally
-            uArray = Nothing
 
         End Try
 
@@ -1010,18 +1001,14 @@ INTERFACE_ERR:
 
     'IO制御（ioValue ANT CONTROL OR DOOR CONTROL)
     Public Function IOControl(ByVal mode As IOMode, ByRef value As Byte, Optional ByVal unitAddress As Integer = DEFAULT_UNITADDRESS) As Integer
-        Dim szReq() As Byte
+        'LENGTH:Without ETX
+        Dim szReq(1) As Byte
 
         Try
-            szReq = Nothing
-
-            'LENGTH:Without ETX
-            Dim IOCTRLREQ(1) As Byte
             ' The request is just mode and value, two bytes. The value the reply carries is
             ' copied back into value.
-            IOCTRLREQ(0) = mode
-            IOCTRLREQ(1) = value
-            szReq = IOCTRLREQ
+            szReq(0) = mode
+            szReq(1) = value
 
             If Not ModeCheck(RWFunctionMode.COMMAND) Then Return AsiStatus.STS_ILLIGAL_OPERATION
 
@@ -1096,11 +1083,8 @@ INTERFACE_ERR:
     '１ブロックデータテータを書き込みます
     Public Function WriteSingleBlock(ByVal blockNum As Integer, ByVal WriteData() As Byte, Optional ByVal uid As UInt64 = Nothing, Optional ByVal unitAddress As Integer = DEFAULT_UNITADDRESS) As Integer
         'Suica対応などによりOptionを選択する数に対応WriteSingleBlock方法の変更があったのでUIDの存在を引数から該当するOptionフラグに切り分けます
-        Dim szReq() As Byte = Nothing
-        Dim szReq2(16) As Byte
+        Dim szReq(16) As Byte
         Dim Count As Integer
-        '型とオフセットを指定します。
-        Dim uArray As Byte()
 
         Count = 0
 
@@ -1108,39 +1092,36 @@ INTERFACE_ERR:
             ' Request layout: 21, block, four data bytes, a flag of 00 or 01, then 8 UID bytes
             ' when the flag is 01, so 15 bytes at most. WriteData must have at least 4 elements,
             ' and only the first four are sent.
-            szReq2(Count) = SubCmd15693.WriteSingleBlock
+            szReq(Count) = SubCmd15693.WriteSingleBlock
             Count = Count + 1
 
             ' blockNum is an Integer stored into a byte, so it must be between 0 and 255.
-            szReq2(Count) = blockNum
+            szReq(Count) = blockNum
             Count = Count + 1
 
-            szReq2(Count) = WriteData(0)
+            szReq(Count) = WriteData(0)
             Count = Count + 1
 
-            szReq2(Count) = WriteData(1)
+            szReq(Count) = WriteData(1)
             Count = Count + 1
 
-            szReq2(Count) = WriteData(2)
+            szReq(Count) = WriteData(2)
             Count = Count + 1
 
-            szReq2(Count) = WriteData(3)
+            szReq(Count) = WriteData(3)
             Count = Count + 1
 
             ' An optional UID left out arrives as 0, so 0 means "no UID" and sends flag 00 with no
             ' UID bytes. A tag whose UID is 0 cannot be addressed this way.
             If uid = Nothing Then
-                szReq2(Count) = &H0
+                szReq(Count) = &H0
                 Count = Count + 1
             Else
-                szReq2(Count) = &H1
+                szReq(Count) = &H1
                 Count = Count + 1
-                uArray = Me.uint64_Array(uid)
-                System.Buffer.BlockCopy(uArray, 0, szReq2, Count, 8)
+                System.Buffer.BlockCopy(Me.uint64_Array(uid), 0, szReq, Count, 8)
                 Count = Count + 8
             End If
-
-            szReq = szReq2
 
             If Not SendPacket(MainCmd.ISO15693, CType(unitAddress, Byte), Count, szReq) Then
                 GoTo Exit_ERROR
@@ -1154,9 +1135,6 @@ INTERFACE_ERR:
             Return 0
 
         Catch ex As Exception
-
-        Finally
-            uArray = Nothing
 
         End Try
 
@@ -1174,7 +1152,6 @@ Exit_ERROR:
         Dim nPos As Integer = 0
         Dim blockTotal As Integer
         Dim blockPos As Integer
-        Dim uArray As Byte()
 
         Try
             szReq(nPos) = SubCmd15693.ReadMultiBlock
@@ -1193,8 +1170,7 @@ Exit_ERROR:
 
             ' With UID_DIRECT, the uid (0 if omitted) follows as 8 bytes, least significant first.
             If (optionFlag And OptionFlag.UID_DIRECT) = OptionFlag.UID_DIRECT Then
-                uArray = Me.uint64_Array(uid)
-                System.Buffer.BlockCopy(uArray, 0, szReq, nPos, 8)
+                System.Buffer.BlockCopy(Me.uint64_Array(uid), 0, szReq, nPos, 8)
                 nPos = nPos + 8
             End If
 
@@ -1218,9 +1194,6 @@ Exit_ERROR:
             Return 0
 
         Catch ex As Exception
-
-        Finally
-            uArray = Nothing
 
         End Try
 
@@ -1260,8 +1233,6 @@ Exit_ERROR:
         'AFI識別子は情報処理部として機能し一律の制御は不適当と思われるので代表的なものと記述する
         Dim szReq(16) As Byte
         Dim Count As Integer
-        '型とオフセットを指定します。
-        Dim uArray As Byte()
 
         Count = 0
         Try
@@ -1280,10 +1251,8 @@ Exit_ERROR:
                 szReq(Count) = &H1
                 Count = Count + 1
 
-                'Byte配列に変換する
-                uArray = Me.uint64_Array(uid)
-                '転送する
-                System.Buffer.BlockCopy(uArray, 0, szReq, Count, 8)
+                'Byte配列に変換して転送する
+                System.Buffer.BlockCopy(Me.uint64_Array(uid), 0, szReq, Count, 8)
                 Count = Count + 8
             End If
             If Not SendPacket(MainCmd.ISO15693, CType(unitAddress, Byte), Count, szReq) Then
@@ -1298,9 +1267,6 @@ Exit_ERROR:
 
         Catch ex As Exception
 
-        Finally
-            uArray = Nothing
-
         End Try
 
 Exit_ERROR:
@@ -1313,7 +1279,6 @@ Exit_ERROR:
         'ブロック数　限定しない
         Dim szReq(16) As Byte
         Dim Count As Integer
-        Dim uArray() As Byte
 
         Count = 0
 
@@ -1332,8 +1297,7 @@ Exit_ERROR:
             Else
                 szReq(Count) = &H1
                 Count = Count + 1
-                uArray = Me.uint64_Array(uid)
-                System.Buffer.BlockCopy(uArray, 0, szReq, Count, 8)
+                System.Buffer.BlockCopy(Me.uint64_Array(uid), 0, szReq, Count, 8)
                 Count = Count + 8
             End If
 
@@ -1348,8 +1312,6 @@ Exit_ERROR:
             Return 0
 
         Catch ex As Exception
-        Finally
-            uArray = Nothing
 
         End Try
 
@@ -1363,9 +1325,6 @@ Exit_ERROR:
     Public Function Inventory2(ByRef uidCount As Byte, Optional ByVal unitAddress As Integer = DEFAULT_UNITADDRESS) As Integer
 
         Dim szReq(1) As Byte
-        Dim Count As Integer
-
-        Count = 0
 
         '型とオフセットを指定します。
         Try
