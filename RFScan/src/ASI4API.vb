@@ -800,8 +800,8 @@ INTERFACE_ERR:
 
         Try
             Dim szReq(1) As Byte
-            Dim m_Ver(2) As Byte
-            Dim m_VerDate(5) As Byte
+            Dim ver(2) As Byte
+            Dim verDate(5) As Byte
 
             ' Sub command 90 (Version) under GetControl (4F).
             szReq(0) = SubCmdCtl.Version
@@ -820,10 +820,10 @@ INTERFACE_ERR:
             End If
 
             '//モード応答
-            System.Buffer.BlockCopy(m_RecvBuff, 5, m_Ver, 0, 3)
-            System.Buffer.BlockCopy(m_RecvBuff, 8, m_VerDate, 0, 6)
-            version = Byte2String(m_Ver, 0)
-            versionDate = Byte2String(m_VerDate, 0)
+            System.Buffer.BlockCopy(m_RecvBuff, 5, ver, 0, 3)
+            System.Buffer.BlockCopy(m_RecvBuff, 8, verDate, 0, 6)
+            version = Byte2String(ver, 0)
+            versionDate = Byte2String(verDate, 0)
 
             Return 0
 
